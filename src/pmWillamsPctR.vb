@@ -106,9 +106,9 @@ Public Class pmWillamsPctR
                     Dim StartRow As Integer = QALogRow + 1
                     ' The loop prints the last iPeriod bars. A negative start means there are too
                     ' few bars for the spreadsheet check.
-                    Dim EndRow As Integer = prc.Count - iPeriod
-                    If EndRow >= 0 Then
-                        For i As Integer = EndRow To prc.Count - 1
+                    Dim FirstBar As Integer = prc.Count - iPeriod
+                    If FirstBar >= 0 Then
+                        For i As Integer = FirstBar To prc.Count - 1
                             ' The tab order puts date, open, high, low and close in columns A to
                             ' E. The spreadsheet formulas rely on high in C, low in D and close in
                             ' E.
